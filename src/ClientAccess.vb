@@ -1,0 +1,58 @@
+Imports System.Net.Sockets
+Imports System.Text
+Imports System.Threading
+
+Public Class ClientAccess
+    Dim ClientThread As Thread
+    Public CliSock As TcpClient
+    Private objForm As Form1
+
+    Public Sub New(ByVal ClientSocket As TcpClient, ByRef f As Form1)
+        CliSock = ClientSocket
+        objForm = f
+    End Sub
+
+    '送受信スレッドスタート
+    Public Sub CAStart()
+        ClientThread = New Thread(New ThreadStart(AddressOf DataReadWrite))
+        ClientThread.Start()
+    End Sub
+
+    'データの送受信
+    Private Sub DataReadWrite()
+        Dim CliStream As NetworkStream
+        Dim clistream2 As NetworkStream
+        Dim ReadBuffer() As Byte
+        Dim i As Integer
+
+        CliStream = CliSock.GetStream()
+
+        While True
+            Try
+                ' VB array bounds are upper indexes, so the buffer holds one byte more than
+                ' ReceiveBufferSize, e.g. 8193 for 8192.
+                ReadBuffer = New Byte(CliSock.ReceiveBufferSize) {}
+                CliStream.Read(ReadBuffer, 0, CliSock.ReceiveBufferSize)
+                objForm.ListBox1.Items.Add(Encoding.Unicode.GetString(ReadBuffer))
+
+                'データの転送
+                For i = 0 To objForm.ClientAccesses.Count - 1
+                    clistream2 = objForm.ClientAccesses(i).CliSock.GetStream
+                    clistream2.Write(ReadBuffer, 0, CliSock.ReceiveBufferSize)
+                Next
+            Catch
+                ' An exception from reading or from writing to any client ends this client's loop.
+                Exit While
+            End Try
+
+            Thread.Sleep(200)
+        End While
+
+        CliStream.Close()
+        clistream2.Close()
+        CliSock.Close()
+        Exit Sub
+    End Sub
+
+
+End Class
