@@ -1,0 +1,85 @@
+Imports System.Net.NetworkInformation
+Imports System.Net.Sockets
+Imports System.Text
+Imports System.Threading
+Imports System.Windows.Forms
+Imports Xunit
+
+' Runs Form1 as the program does, once for all tests, as the port is fixed.
+Public Class ServerFixture
+    Public Form As Form1
+
+    Public Sub New()
+        Dim ui As New Thread(Sub()
+                                 Form = New Form1()
+                                 Application.Run(Form)
+                             End Sub)
+        ui.IsBackground = True
+        ui.SetApartmentState(ApartmentState.STA)
+        ui.Start()
+        Assert.True(WaitFor(Function() IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpListeners().Any(Function(ep) ep.Port = 9053)), "Form1 does not listen on 9053")
+    End Sub
+
+    Public Shared Function WaitFor(condition As Func(Of Boolean)) As Boolean
+        Dim deadline = DateTime.Now.AddSeconds(10)
+        Do
+            Try
+                If condition() Then Return True
+            Catch ex As Exception
+                ' The server's threads change the list while it is read.
+            End Try
+            Thread.Sleep(50)
+        Loop While DateTime.Now < deadline
+        Return False
+    End Function
+End Class
+
+Public Class ChatTests
+    Implements IClassFixture(Of ServerFixture)
+
+    Private Const Connected As String = "クライアントが接続しました"
+    Private ReadOnly Form As Form1
+
+    Public Sub New(server As ServerFixture)
+        Form = server.Form
+    End Sub
+
+    <Fact>
+    Public Sub TwoClientsSeeEachOthersTextAndTheirOwn()
+        Dim before = ListItems().FindAll(Function(item) item = Connected).Count
+        Using a As New TcpClient("127.0.0.1", 9053), b As New TcpClient("127.0.0.1", 9053)
+            Assert.True(ServerFixture.WaitFor(Function() ListItems().FindAll(Function(item) item = Connected).Count = before + 2), "connections not logged")
+            SendAndExpect(a, "A: こんにちは", a, b)
+            SendAndExpect(b, "B: hello", a, b)
+            SendAndExpect(a, "A: again", a, b)
+        End Using
+    End Sub
+
+    Private Sub SendAndExpect(sender As TcpClient, text As String, ParamArray receivers() As TcpClient)
+        Dim data = Encoding.Unicode.GetBytes(text)
+        sender.GetStream().Write(data, 0, data.Length)
+        Assert.True(ServerFixture.WaitFor(Function() ListItems().Exists(Function(item) item.StartsWith(text, StringComparison.Ordinal))), "not shown: " & text)
+        For Each receiver In receivers
+            Assert.True(Receives(receiver, text), "not relayed: " & text)
+        Next
+    End Sub
+
+    Private Function ListItems() As List(Of String)
+        Dim list = Form.Controls.OfType(Of ListBox)().Single()
+        Return list.Items.Cast(Of String)().ToList()
+    End Function
+
+    ' Reads on until the text has come; the blocks are of even length, so UTF-16 stays aligned.
+    Private Shared Function Receives(client As TcpClient, text As String) As Boolean
+        Dim stream = client.GetStream()
+        Dim got As New List(Of Byte)
+        Dim buffer(1 << 20) As Byte
+        stream.ReadTimeout = 10000
+        Do
+            Dim count = stream.Read(buffer, 0, buffer.Length)
+            If count = 0 Then Return False
+            got.AddRange(buffer.Take(count))
+        Loop Until got.Count Mod 2 = 0 AndAlso Encoding.Unicode.GetString(got.ToArray()).Contains(text)
+        Return True
+    End Function
+End Class
