@@ -49,7 +49,7 @@ Public Class ClientAccess
         End While
 
         CliStream.Close()
-        clistream2.Close()
+        objForm.ClientAccesses.Remove(Me)
         CliSock.Close()
         Exit Sub
     End Sub

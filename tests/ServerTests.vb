@@ -42,6 +42,7 @@ Public Class ChatTests
 
     Public Sub New(server As ServerFixture)
         Form = server.Form
+        Assert.True(ServerFixture.WaitFor(Function() Form.ClientAccesses.Count = 0), "clients of an earlier test are still listed")
     End Sub
 
     <Fact>
@@ -52,6 +53,21 @@ Public Class ChatTests
             SendAndExpect(a, "A: こんにちは", a, b)
             SendAndExpect(b, "B: hello", a, b)
             SendAndExpect(a, "A: again", a, b)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub OthersGoOnWhenAClientLeaves()
+        Using a As New TcpClient("127.0.0.1", 9053)
+            Using b As New TcpClient("127.0.0.1", 9053)
+                Assert.True(ServerFixture.WaitFor(Function() Form.ClientAccesses.Count = 2))
+            End Using
+            Assert.True(ServerFixture.WaitFor(Function() Form.ClientAccesses.Count = 1), "the client that left is still listed")
+            SendAndExpect(a, "A: still here", a)
+            Using c As New TcpClient("127.0.0.1", 9053)
+                Assert.True(ServerFixture.WaitFor(Function() Form.ClientAccesses.Count = 2))
+                SendAndExpect(a, "A: hello C", a, c)
+            End Using
         End Using
     End Sub
 
