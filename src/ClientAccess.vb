@@ -14,7 +14,7 @@ Public Class ClientAccess
 
     '送受信スレッドスタート
     Public Sub CAStart()
-        ClientThread = New Thread(New ThreadStart(AddressOf DataReadWrite))
+        ClientThread = New Thread(New ThreadStart(AddressOf DataReadWrite)) With {.IsBackground = True}
         ClientThread.Start()
     End Sub
 

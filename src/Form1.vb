@@ -22,7 +22,7 @@ Public Class Form1
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' AcceptTcpClient blocks, so listening runs on its own thread and the form's UI thread
         ' stays free.
-        ListenThread = New Thread(New ThreadStart(AddressOf ListenerStart))
+        ListenThread = New Thread(New ThreadStart(AddressOf ListenerStart)) With {.IsBackground = True}
         ListenThread.Start()
     End Sub
 
