@@ -17,7 +17,8 @@ Public Class ServerFixture
         ui.IsBackground = True
         ui.SetApartmentState(ApartmentState.STA)
         ui.Start()
-        Assert.True(WaitFor(Function() IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpListeners().Any(Function(ep) ep.Port = 9053)), "Form1 does not listen on 9053")
+        ' Mono lists TIME-WAIT sockets of an earlier run as listeners too, so Form1's list is awaited first.
+        Assert.True(WaitFor(Function() Form?.ClientAccesses IsNot Nothing AndAlso IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpListeners().Any(Function(ep) ep.Port = 9053)), "Form1 does not listen on 9053")
     End Sub
 
     Public Shared Function WaitFor(condition As Func(Of Boolean)) As Boolean
