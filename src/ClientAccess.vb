@@ -33,7 +33,7 @@ Public Class ClientAccess
                 ' ReceiveBufferSize, e.g. 8193 for 8192.
                 ReadBuffer = New Byte(CliSock.ReceiveBufferSize) {}
                 CliStream.Read(ReadBuffer, 0, CliSock.ReceiveBufferSize)
-                objForm.ListBox1.Items.Add(Encoding.Unicode.GetString(ReadBuffer))
+                objForm.Invoke(Sub() objForm.ListBox1.Items.Add(Encoding.Unicode.GetString(ReadBuffer)))
 
                 'データの転送
                 For i = 0 To objForm.ClientAccesses.Count - 1

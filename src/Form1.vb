@@ -42,7 +42,7 @@ Public Class Form1
             ' thread.
             i = ClientAccesses.Add(New ClientAccess(TcpCli, Me))
             ClientAccesses(i).CAStart()
-            Me.ListBox1.Items.Add("クライアントが接続しました")
+            Me.Invoke(Sub() Me.ListBox1.Items.Add("クライアントが接続しました"))
         End While
 
     End Sub

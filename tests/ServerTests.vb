@@ -10,6 +10,8 @@ Public Class ServerFixture
     Public Form As Form1
 
     Public Sub New()
+        ' Windows Forms then throws where the server changes the list off the form's own thread.
+        Control.CheckForIllegalCrossThreadCalls = True
         Dim ui As New Thread(Sub()
                                  Form = New Form1()
                                  Application.Run(Form)
