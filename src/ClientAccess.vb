@@ -23,6 +23,7 @@ Public Class ClientAccess
         Dim CliStream As NetworkStream
         Dim clistream2 As NetworkStream
         Dim ReadBuffer() As Byte
+        Dim ReadSize As Integer
         Dim i As Integer
 
         CliStream = CliSock.GetStream()
@@ -32,13 +33,15 @@ Public Class ClientAccess
                 ' VB array bounds are upper indexes, so the buffer holds one byte more than
                 ' ReceiveBufferSize, e.g. 8193 for 8192.
                 ReadBuffer = New Byte(CliSock.ReceiveBufferSize) {}
-                CliStream.Read(ReadBuffer, 0, CliSock.ReceiveBufferSize)
-                objForm.Invoke(Sub() objForm.ListBox1.Items.Add(Encoding.Unicode.GetString(ReadBuffer)))
+                ReadSize = CliStream.Read(ReadBuffer, 0, CliSock.ReceiveBufferSize)
+                ' Zero bytes: the client has closed its connection.
+                If ReadSize = 0 Then Exit While
+                objForm.Invoke(Sub() objForm.ListBox1.Items.Add(Encoding.Unicode.GetString(ReadBuffer, 0, ReadSize)))
 
                 'データの転送
                 For i = 0 To objForm.ClientAccesses.Count - 1
                     clistream2 = objForm.ClientAccesses(i).CliSock.GetStream
-                    clistream2.Write(ReadBuffer, 0, CliSock.ReceiveBufferSize)
+                    clistream2.Write(ReadBuffer, 0, ReadSize)
                 Next
             Catch
                 ' An exception from reading or from writing to any client ends this client's loop.

@@ -77,7 +77,7 @@ Public Class ChatTests
     Private Sub SendAndExpect(sender As TcpClient, text As String, ParamArray receivers() As TcpClient)
         Dim data = Encoding.Unicode.GetBytes(text)
         sender.GetStream().Write(data, 0, data.Length)
-        Assert.True(ServerFixture.WaitFor(Function() ListItems().Exists(Function(item) item.StartsWith(text, StringComparison.Ordinal))), "not shown: " & text)
+        Assert.True(ServerFixture.WaitFor(Function() ListItems().Contains(text)), "not shown: " & text)
         For Each receiver In receivers
             Assert.True(Receives(receiver, text), "not relayed: " & text)
         Next
@@ -88,7 +88,7 @@ Public Class ChatTests
         Return list.Items.Cast(Of String)().ToList()
     End Function
 
-    ' Reads on until the text has come; the blocks are of even length, so UTF-16 stays aligned.
+    ' Reads as many bytes as the text has and checks that they are the text.
     Private Shared Function Receives(client As TcpClient, text As String) As Boolean
         Dim stream = client.GetStream()
         Dim got As New List(Of Byte)
@@ -98,7 +98,7 @@ Public Class ChatTests
             Dim count = stream.Read(buffer, 0, buffer.Length)
             If count = 0 Then Return False
             got.AddRange(buffer.Take(count))
-        Loop Until got.Count Mod 2 = 0 AndAlso Encoding.Unicode.GetString(got.ToArray()).Contains(text)
-        Return True
+        Loop Until got.Count >= Encoding.Unicode.GetByteCount(text)
+        Return Encoding.Unicode.GetString(got.ToArray()) = text
     End Function
 End Class
