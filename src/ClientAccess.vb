@@ -40,11 +40,15 @@ Public Class ClientAccess
 
                 'データの転送
                 For i = 0 To objForm.ClientAccesses.Count - 1
-                    clistream2 = objForm.ClientAccesses(i).CliSock.GetStream
-                    clistream2.Write(ReadBuffer, 0, ReadSize)
+                    Try
+                        clistream2 = objForm.ClientAccesses(i).CliSock.GetStream
+                        clistream2.Write(ReadBuffer, 0, ReadSize)
+                    Catch
+                        ' A client that has gone is skipped; its own loop takes it off the list.
+                    End Try
                 Next
             Catch
-                ' An exception from reading or from writing to any client ends this client's loop.
+                ' An exception from reading or showing the text ends this client's loop.
                 Exit While
             End Try
 

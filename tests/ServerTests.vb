@@ -74,6 +74,20 @@ Public Class ChatTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub OthersGoOnWhenAClientDropsItsConnection()
+        Using a As New TcpClient("127.0.0.1", 9053)
+            Using b As New TcpClient("127.0.0.1", 9053)
+                Assert.True(ServerFixture.WaitFor(Function() Form.ClientAccesses.Count = 2))
+                ' B's thread sleeps after relaying, so it is still listed when A's next text is written to it.
+                SendAndExpect(b, "B: bye", a, b)
+                b.Client.LingerState = New LingerOption(True, 0)
+            End Using
+            SendAndExpect(a, "A: after B", a)
+            SendAndExpect(a, "A: still here", a)
+        End Using
+    End Sub
+
     Private Sub SendAndExpect(sender As TcpClient, text As String, ParamArray receivers() As TcpClient)
         Dim data = Encoding.Unicode.GetBytes(text)
         sender.GetStream().Write(data, 0, data.Length)
