@@ -58,7 +58,6 @@ Public Class ClientAccess
         CliStream.Close()
         objForm.ClientAccesses.Remove(Me)
         CliSock.Close()
-        Exit Sub
     End Sub
 
 
